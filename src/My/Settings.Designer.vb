@@ -43,6 +43,24 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("Host=127.0.0.1;Port=5432;Database=sepa;Username=sepa;Password=sepa")> _
+        Public ReadOnly Property oradb() As String
+            Get
+                Return CType(Me("oradb"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("1")> _
+        Public ReadOnly Property INSTALACION() As Integer
+            Get
+                Return CType(Me("INSTALACION"), Integer)
+            End Get
+        End Property
     End Class
 End Namespace
 
