@@ -123,6 +123,7 @@ Partial Class Form1
         '
         'centroComboBox
         '
+        Me.centroComboBox.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
         Me.centroComboBox.FormattingEnabled = True
         Me.centroComboBox.Location = New System.Drawing.Point(106, 11)
         Me.centroComboBox.Name = "centroComboBox"
@@ -131,6 +132,7 @@ Partial Class Form1
         '
         'comboEmpresas
         '
+        Me.comboEmpresas.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
         Me.comboEmpresas.FormattingEnabled = True
         Me.comboEmpresas.Location = New System.Drawing.Point(106, 51)
         Me.comboEmpresas.Name = "comboEmpresas"
