@@ -905,9 +905,10 @@ Public Class Form1
 
     ''' <summary>
     ''' Shows one message per subscriber found and clears nombre_fichero. The value returned is the
-    ''' last message built.
+    ''' last message built by this call, or "" when none is found.
     ''' </summary>
     Public Function Consultar_errores_bancos() As String
+        mensaje = ""
         Dim conexion As New Oracle.DataAccess.Client.OracleConnection(Accesos.oradb)
         conexion.ConnectionString = Accesos.oradb
         conexion.Open()
