@@ -168,6 +168,7 @@ Public Class Form1
                 MsgBox("NO HAY REGISTROS DISPONIBLES")
             End If
         End Try
+        conexion.Close()
         Return codigo_control
     End Function
 
@@ -245,6 +246,7 @@ Public Class Form1
         End Try
 
 
+        conexion.Close()
         Return swift
     End Function
 
@@ -284,6 +286,7 @@ Public Class Form1
             MsgBox("ERROR")
         End Try
 
+        conexion.Close()
         Return suma_total & contar
     End Function
 
@@ -316,6 +319,7 @@ Public Class Form1
             MsgBox("ERROR")
         End Try
 
+        conexion.Close()
         Return suma_total2 & contar2
     End Function
 
@@ -811,9 +815,9 @@ Public Class Form1
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<InstrId>R" & String.Format("{0:00}", gnINSTALACION) & String.Format("{0:00}", codemp) & numero_rec & "</InstrId>")
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<EndToEndId>R" & String.Format("{0:00}", gnINSTALACION) & String.Format("{0:00}", codemp) & numero_rec & "</EndToEndId>")
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "</PmtId>")
-        ' "," in this format is a group separator. Under a comma-decimal culture 45.5 formats as
-        ' "45,50", and the Replace gives "45.50".
-        archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<InstdAmt Ccy=" & Chr(34) & "EUR" & Chr(34) & ">" & Replace(importe_rec.ToString("##,##.00"), ",", ".") & "</InstdAmt>")
+        ' Formatted as CtrlSum is. Under a comma-decimal culture 1234.5 formats as "1234,50",
+        ' and the Replace gives "1234.50".
+        archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<InstdAmt Ccy=" & Chr(34) & "EUR" & Chr(34) & ">" & Replace(importe_rec.ToString("###0.00"), ",", ".") & "</InstdAmt>")
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<DrctDbtTx>")
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<MndtRltdInf>")
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<MndtId>" & mandato & "</MndtId>")
@@ -871,7 +875,7 @@ Public Class Form1
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<InstrId>R" & String.Format("{0:00}", gnINSTALACION) & String.Format("{0:00}", codemp) & numero_rec & "</InstrId>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<EndToEndId>R" & String.Format("{0:00}", gnINSTALACION) & String.Format("{0:00}", codemp) & numero_rec & "</EndToEndId>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "</PmtId>")
-        archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<InstdAmt Ccy=" & Chr(34) & "EUR" & Chr(34) & ">" & Replace(importe_rec.ToString("##,##.00"), ",", ".") & "</InstdAmt>")
+        archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<InstdAmt Ccy=" & Chr(34) & "EUR" & Chr(34) & ">" & Replace(importe_rec.ToString("###0.00"), ",", ".") & "</InstdAmt>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<DrctDbtTx>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<MndtRltdInf>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<MndtId>" & mandato & "</MndtId>")
@@ -944,6 +948,7 @@ Public Class Form1
             MsgBox("ERROR")
 
         End Try
+        conexion.Close()
         Return mensaje
     End Function
 
@@ -961,7 +966,7 @@ Public Class Form1
         fechasolo_normal = DateTimePicker1.Value.Date.ToString("ddMMyyyy")
         fechasolo = DateTimePicker1.Value.Date.ToString("yyyyMMdd")
         fecha_cobro = DateTimePicker1.Value.Date.ToString("yyyy-MM-dd")
-        fecha_actual = Date.Today().ToString("yyyy-MM-ddThh:mm:ss")
+        fecha_actual = Date.Today().ToString("yyyy-MM-ddTHH:mm:ss")
         fecha_sin_hora = Date.Today().ToString("yyyy-MM-dd")
 
         Accesos.leer_config()

@@ -19,14 +19,15 @@ Public Class Form1Tests
         Dim domestic = XDocument.Load(Path.Combine(folder, "remesa.xml"))
         Same("PRE0101" & Date.Today.ToString("yyyyMMdd"), Value(domestic, "MsgId"), "MsgId")
         Same("2", Value(domestic, "NbOfTxs"), "NbOfTxs")
-        Same("75.50", Value(domestic, "CtrlSum"), "CtrlSum")
+        Same("1264.50", Value(domestic, "CtrlSum"), "CtrlSum")
+        Same(Date.Today.ToString("yyyy-MM-dd") & "T00:00:00", Value(domestic, "CreDtTm"), "CreDtTm")
         Same("COR1", Value(domestic, "LclInstrm"), "domestic LclInstrm")
         Same("GESTION DEPORTIVA NORTE S.L.", Value(domestic, "Cdtr", "Nm"), "creditor")
         Same("ES9121000418450200051332", Value(domestic, "CdtrAcct"), "creditor IBAN")
         Same("CAIXESBBXXX", Value(domestic, "CdtrAgt"), "creditor BIC")
         Same("ES55001B12345678", Value(domestic, "PrvtId", "Othr", "Id"), "creditor Id")
         Dim debits = domestic.Descendants(ns + "DrctDbtTxInf").ToList()
-        Same("45.50|30.00", String.Join("|", debits.Select(Function(d) d.Element(ns + "InstdAmt").Value)), "amounts")
+        Same("1234.50|30.00", String.Join("|", debits.Select(Function(d) d.Element(ns + "InstdAmt").Value)), "amounts")
         Same("BSCHESMMXXX|", String.Join("|", debits.Select(Function(d) d.Descendants(ns + "DbtrAgt").Single().Value.Trim())), "debtor BICs")
         Same("ES8000491500051234567892", debits(0).Element(ns + "DbtrAcct").Value, "debtor IBAN")
         Same("PENA GARCIA,JOSE", debits(0).Element(ns + "Dbtr").Element(ns + "Nm").Value, "debtor")
@@ -70,6 +71,19 @@ Public Class Form1Tests
                 Same("", form.nombre_fichero.Text, "file name after the error")
                 Same(0, Directory.GetFiles(folder).Length, "files written")
                 Same("Fichero Creado", String.Join("|", Generar(form, "remesa", folder, Date.Today)), "after the error")
+            End Sub)
+        Check(File.Exists(Path.Combine(folder, "remesa.xml")), "remesa.xml")
+    End Sub
+
+    Public Sub Generar_still_writes_its_file_after_many_presses()
+        Dim folder = NewFolder()
+        WithForm1(
+            Sub(form)
+                For press = 1 To 24
+                    Generar(form, "remesa", folder, Date.Today)
+                Next
+                File.Delete(Path.Combine(folder, "remesa.xml"))
+                Same("Fichero Creado", String.Join("|", Generar(form, "remesa", folder, Date.Today)), "messages at the 25th press")
             End Sub)
         Check(File.Exists(Path.Combine(folder, "remesa.xml")), "remesa.xml")
     End Sub
