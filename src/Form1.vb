@@ -131,6 +131,7 @@ Public Class Form1
                 codcontrol = String.Format("{0:00}", leer_temp("CODCONTROL"))
             End If
         Catch ex As Exception
+            conexion.Close()
             Exit Sub
         End Try
 
@@ -215,8 +216,8 @@ Public Class Form1
     End Function
 
     ''' <summary>
-    ''' Returns the BIC of the creditor bank. A null SWIFT fails the string assignment, and the
-    ''' catch then returns "NOTPROVIDED".
+    ''' Returns the BIC of the creditor bank. A null SWIFT, or a bank missing from BANCOS, fails
+    ''' the string assignment, and the catch then returns "NOTPROVIDED".
     ''' </summary>
     Public Function Consultar_swift(ByRef codigo_banco As String) As String
         Dim conexion As New Oracle.DataAccess.Client.OracleConnection(Accesos.oradb)
@@ -234,10 +235,10 @@ Public Class Form1
             leer_temp.Read()
             swift = leer_temp("SWIFT")
         Catch ex As Exception
-            If IsDBNull(leer_temp("SWIFT")) Then
+            If Not leer_temp.HasRows OrElse IsDBNull(leer_temp("SWIFT")) Then
                 swift = "NOTPROVIDED"
             Else
-                swift = String.Format("{0:0000}", leer_temp("CODBANCO"))
+                swift = String.Format("{0:0000}", codigo_banco)
 
 
             End If
@@ -460,12 +461,14 @@ Public Class Form1
 
                     If IsDBNull(leer_temp("CUENTAIBAN")) Then
                         MsgBox("EL IBAN NO PUEDE ESTAR VACIO")
+                        cuentaiban = " "
                     Else
                         cuentaiban = leer_temp("CUENTAIBAN")
                     End If
 
                     If IsDBNull(leer_temp("CODCONTROLIBAN")) Then
                         MsgBox("EL IBAN NO PUEDE ESTAR VACIO")
+                        codcontrol1 = " "
                     Else
                         codcontrol1 = String.Format("{0:00}", leer_temp("CODCONTROLIBAN"))
                     End If
@@ -478,6 +481,7 @@ Public Class Form1
 
             Catch ex As Exception
                 MsgBox("ERROR")
+                mensaje = "ERROR"
             End Try
 
         End If
@@ -601,12 +605,14 @@ Public Class Form1
 
                     If IsDBNull(leer_temp("CUENTAIBAN")) Then
                         MsgBox("EL IBAN NO PUEDE ESTAR VACIO")
+                        cuentaiban = " "
                     Else
                         cuentaiban = leer_temp("CUENTAIBAN")
                     End If
 
                     If IsDBNull(leer_temp("CODCONTROLIBAN")) Then
                         MsgBox("EL IBAN NO PUEDE ESTAR VACIO")
+                        codcontrol1 = " "
                     Else
                         codcontrol1 = String.Format("{0:00}", leer_temp("CODCONTROLIBAN"))
                     End If
@@ -617,6 +623,7 @@ Public Class Form1
 
             Catch ex As Exception
                 MsgBox("ERROR")
+                mensaje = "ERROR"
             End Try
 
         End If
@@ -650,7 +657,7 @@ Public Class Form1
         archivo = obj.CreateTextFile(ruta.Text & "\" & nombre_fichero.Text & ".xml", True)
 
 
-        archivo.WriteLine("<?xml version = " & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "UTF-8" & Chr(34) & "?>")
+        archivo.WriteLine("<?xml version = " & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "windows-1252" & Chr(34) & "?>")
         archivo.WriteLine("<Document xmlns=" & Chr(34) & "urn:iso:std:iso:20022:tech:xsd:pain.008.001.02" & Chr(34) & " xmlns:xsi = " & Chr(34) & "http://www.w3.org/2001/XMLSchema-instance" & Chr(34) & ">")
         archivo.WriteLine(Chr(9) & "<CstmrDrctDbtInitn>")
         archivo.WriteLine(Chr(9) & Chr(9) & "<GrpHdr>")
@@ -666,7 +673,7 @@ Public Class Form1
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & "<InitgPty>")
         ' Only upper-case accented letters are mapped in the InitgPty name. The Cdtr name below
         ' also maps lower-case ones.
-        archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Nm>" & Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(nombre.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U") & "</Nm>")
+        archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Nm>" & System.Security.SecurityElement.Escape(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(nombre.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U")) & "</Nm>")
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Id>")
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<OrgId>")
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Othr>")
@@ -693,10 +700,10 @@ Public Class Form1
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & "</PmtTpInf>")
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & "<ReqdColltnDt>" & fecha_cobro & "</ReqdColltnDt>")
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & "<Cdtr>")
-        archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Nm>" & Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(nombre.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u") & "</Nm>")
+        archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Nm>" & System.Security.SecurityElement.Escape(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(nombre.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u")) & "</Nm>")
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<PstlAdr>")
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Ctry>ES</Ctry>")
-        archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<AdrLine>" & Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(poblacion.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u") & "</AdrLine>")
+        archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<AdrLine>" & System.Security.SecurityElement.Escape(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(poblacion.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u")) & "</AdrLine>")
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "</PstlAdr>")
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & "</Cdtr>")
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & "<CdtrAcct>")
@@ -740,7 +747,7 @@ Public Class Form1
         archivo_extranjeros = obj.CreateTextFile(ruta.Text & "\" & nombre_fichero.Text & "_extranjeros.xml", True)
 
 
-        archivo_extranjeros.WriteLine("<?xml version = " & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "UTF-8" & Chr(34) & "?>")
+        archivo_extranjeros.WriteLine("<?xml version = " & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "windows-1252" & Chr(34) & "?>")
         archivo_extranjeros.WriteLine("<Document xmlns=" & Chr(34) & "urn:iso:std:iso:20022:tech:xsd:pain.008.001.02" & Chr(34) & " xmlns:xsi = " & Chr(34) & "http://www.w3.org/2001/XMLSchema-instance" & Chr(34) & ">")
         archivo_extranjeros.WriteLine(Chr(9) & "<CstmrDrctDbtInitn>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & "<GrpHdr>")
@@ -749,7 +756,7 @@ Public Class Form1
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & "<NbOfTxs>" & contar2.ToString & "</NbOfTxs>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & "<CtrlSum>" & Replace(suma_total2.ToString("###0.00"), ",", ".") & "</CtrlSum>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & "<InitgPty>")
-        archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Nm>" & Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(nombre.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U") & "</Nm>")
+        archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Nm>" & System.Security.SecurityElement.Escape(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(nombre.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U")) & "</Nm>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Id>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<OrgId>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Othr>")
@@ -773,10 +780,10 @@ Public Class Form1
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & "</PmtTpInf>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & "<ReqdColltnDt>" & fecha_cobro & "</ReqdColltnDt>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & "<Cdtr>")
-        archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Nm>" & Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(nombre.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u") & "</Nm>")
+        archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Nm>" & System.Security.SecurityElement.Escape(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(nombre.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u")) & "</Nm>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<PstlAdr>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Ctry>ES</Ctry>")
-        archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<AdrLine>" & Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(poblacion.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u") & "</AdrLine>")
+        archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<AdrLine>" & System.Security.SecurityElement.Escape(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(poblacion.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u")) & "</AdrLine>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "</PstlAdr>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & "</Cdtr>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & "<CdtrAcct>")
@@ -829,7 +836,7 @@ Public Class Form1
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<FinInstnId>")
 
         ' The single space is set by Recibos for a null SWIFT. The BIC element is then omitted and
-        ' FinInstnId is written empty. The foreign writer has no such test.
+        ' FinInstnId is written empty. The foreign writer does the same.
         If Not swift1 = " " Then
             archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<BIC>" & swift1.ToString & "</BIC>")
         End If
@@ -839,14 +846,14 @@ Public Class Form1
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Dbtr>")
         ' The debtor name is written as surnames, a comma and the first name, with no space. Both
         ' parts also map Ü to U.
-        archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Nm>" & Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(apellidos_usr.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "Ü", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u") & "," & Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(nombre_usr.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "Ü", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u") & "</Nm>")
+        archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Nm>" & System.Security.SecurityElement.Escape(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(apellidos_usr.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "Ü", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u") & "," & Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(nombre_usr.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "Ü", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u")) & "</Nm>")
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<PstlAdr>")
         ' The country comes from the subscriber's CLAVEPAIS. In this file it is always "ES"
         ' because of the query filter.
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Ctry>" & clavepais.ToString & "</Ctry>")
-        archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<AdrLine>" & Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(direccion_usr.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "Ü", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u") & "</AdrLine>")
+        archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<AdrLine>" & System.Security.SecurityElement.Escape(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(direccion_usr.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "Ü", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u")) & "</AdrLine>")
         ' The second address line is the postal code, a space and the town.
-        archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<AdrLine>" & cod_postal_usr.ToString & " " & Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(poblacion_usr.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "Ü", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u") & "</AdrLine>")
+        archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<AdrLine>" & System.Security.SecurityElement.Escape(cod_postal_usr.ToString & " " & Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(poblacion_usr.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "Ü", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u")) & "</AdrLine>")
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "</PstlAdr>")
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "</Dbtr>")
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<DbtrAcct>")
@@ -860,7 +867,7 @@ Public Class Form1
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<RmtInf>")
         ' The four descriptions are joined with spaces and trimmed at both ends. Then come " CON
         ' FECHA DE ", the upper-case month name, " DEL " and the year of DateTimePicker1.
-        archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Ustrd>" & Trim(Replace(desc_recibo1.ToString, "Ñ", "N") & " " & Replace(desc_recibo2.ToString, "Ñ", "N") & " " & Replace(desc_recibo3.ToString, "Ñ", "N") & " " & Replace(desc_recibo4.ToString, "Ñ", "N")) + " CON FECHA DE " & UCase(GetMonthName(DateTimePicker1.Value.Date.ToString("MM"))) & " DEL " & DateTimePicker1.Value.Date.ToString("yyyy") & "</Ustrd>")
+        archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Ustrd>" & System.Security.SecurityElement.Escape(Trim(Replace(desc_recibo1.ToString, "Ñ", "N") & " " & Replace(desc_recibo2.ToString, "Ñ", "N") & " " & Replace(desc_recibo3.ToString, "Ñ", "N") & " " & Replace(desc_recibo4.ToString, "Ñ", "N")) + " CON FECHA DE " & UCase(GetMonthName(DateTimePicker1.Value.Date.ToString("MM"))) & " DEL " & DateTimePicker1.Value.Date.ToString("yyyy")) & "</Ustrd>")
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "</RmtInf>")
         archivo.WriteLine(Chr(9) & Chr(9) & Chr(9) & "</DrctDbtTxInf>")
     End Sub
@@ -885,15 +892,17 @@ Public Class Form1
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "</DrctDbtTx>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<DbtrAgt>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<FinInstnId>")
-        archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<BIC>" & swift1.ToString & "</BIC>")
+        If Not swift1 = " " Then
+            archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<BIC>" & swift1.ToString & "</BIC>")
+        End If
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "</FinInstnId>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "</DbtrAgt>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Dbtr>")
-        archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Nm>" & Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(apellidos_usr.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "Ü", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u") & "," & Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(nombre_usr.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "Ü", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u") & "</Nm>")
+        archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Nm>" & System.Security.SecurityElement.Escape(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(apellidos_usr.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "Ü", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u") & "," & Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(nombre_usr.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "Ü", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u")) & "</Nm>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<PstlAdr>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Ctry>" & clavepais.ToString & "</Ctry>")
-        archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<AdrLine>" & Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(direccion_usr.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "Ü", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u") & "</AdrLine>")
-        archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<AdrLine>" & cod_postal_usr.ToString & " " & Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(poblacion_usr.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "Ü", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u") & "</AdrLine>")
+        archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<AdrLine>" & System.Security.SecurityElement.Escape(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(direccion_usr.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "Ü", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u")) & "</AdrLine>")
+        archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<AdrLine>" & System.Security.SecurityElement.Escape(cod_postal_usr.ToString & " " & Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(poblacion_usr.ToString, "Ñ", "N"), "ª", "."), "º", " "), "Á", "A"), "É", "E"), "Í", "I"), "Ó", "O"), "Ú", "U"), "Ü", "U"), "ñ", "n"), "í", "i"), "á", "a"), "é", "e"), "ó", "o"), "ú", "u")) & "</AdrLine>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "</PstlAdr>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "</Dbtr>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<DbtrAcct>")
@@ -902,7 +911,7 @@ Public Class Form1
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "</Id>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "</DbtrAcct>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<RmtInf>")
-        archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Ustrd>" & Trim(Replace(desc_recibo1.ToString, "Ñ", "N") & " " & Replace(desc_recibo2.ToString, "Ñ", "N") & " " & Replace(desc_recibo3.ToString, "Ñ", "N") & " " & Replace(desc_recibo4.ToString, "Ñ", "N")) + " CON FECHA DE " & UCase(GetMonthName(DateTimePicker1.Value.Date.ToString("MM"))) & " DEL " & DateTimePicker1.Value.Date.ToString("yyyy") & "</Ustrd>")
+        archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & Chr(9) & "<Ustrd>" & System.Security.SecurityElement.Escape(Trim(Replace(desc_recibo1.ToString, "Ñ", "N") & " " & Replace(desc_recibo2.ToString, "Ñ", "N") & " " & Replace(desc_recibo3.ToString, "Ñ", "N") & " " & Replace(desc_recibo4.ToString, "Ñ", "N")) + " CON FECHA DE " & UCase(GetMonthName(DateTimePicker1.Value.Date.ToString("MM"))) & " DEL " & DateTimePicker1.Value.Date.ToString("yyyy")) & "</Ustrd>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & Chr(9) & "</RmtInf>")
         archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & Chr(9) & "</DrctDbtTxInf>")
     End Sub
@@ -992,6 +1001,12 @@ Public Class Form1
 
         Cabecera()
         Recibos(empresa, gnINSTALACION)
+        ' A receipt that failed in Recibos has set mensaje: the file is closed unfinished and no
+        ' success is shown.
+        If Not mensaje = "" Then
+            archivo.Close()
+            Exit Sub
+        End If
 
         ' These close the elements opened in Cabecera and must follow Recibos.
         archivo.WriteLine(Chr(9) & Chr(9) & "</PmtInf>")
@@ -1006,6 +1021,10 @@ Public Class Form1
 
             Cabecera_Extranjeros()
             Recibos_Extranjeros(empresa, gnINSTALACION)
+            If Not mensaje = "" Then
+                archivo_extranjeros.Close()
+                Exit Sub
+            End If
 
             archivo_extranjeros.WriteLine(Chr(9) & Chr(9) & "</PmtInf>")
             archivo_extranjeros.WriteLine(Chr(9) & "</CstmrDrctDbtInitn>")

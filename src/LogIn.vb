@@ -61,8 +61,9 @@ Public Class LogIn
         Return dt
 
 error1:
+        If Not conn Is Nothing Then conn.Close()
         controlErrores(Err)
-        Stop
+        Return Nothing
     End Function
 
 

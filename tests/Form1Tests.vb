@@ -31,6 +31,9 @@ Public Class Form1Tests
         Same("BSCHESMMXXX|", String.Join("|", debits.Select(Function(d) d.Descendants(ns + "DbtrAgt").Single().Value.Trim())), "debtor BICs")
         Same("ES8000491500051234567892", debits(0).Element(ns + "DbtrAcct").Value, "debtor IBAN")
         Same("PENA GARCIA,JOSE", debits(0).Element(ns + "Dbtr").Element(ns + "Nm").Value, "debtor")
+        Dim month = " CON FECHA DE " & Date.Today.ToString("MMMM").ToUpper() & " DEL " & Date.Today.Year
+        Same("CUOTA MENSUAL NATACIÓN" & month & "|CUOTA MENSUAL GIMNASIO & SPA MANANAS" & month,
+             String.Join("|", debits.Select(Function(d) d.Descendants(ns + "Ustrd").Single().Value)), "descriptions")
 
         Dim foreign = XDocument.Load(Path.Combine(folder, "remesa_extranjeros.xml"))
         Same("2", Value(foreign, "NbOfTxs"), "foreign NbOfTxs")
@@ -38,6 +41,7 @@ Public Class Form1Tests
         Same("CORE", Value(foreign, "LclInstrm"), "foreign LclInstrm")
         Same("FR7630006000011234567890189|DE89370400440532013000",
              String.Join("|", foreign.Descendants(ns + "DbtrAcct").Select(Function(a) a.Value)), "foreign IBANs")
+        Same("SOGEFRPPXXX", String.Join("|", foreign.Descendants(ns + "DbtrAgt").Descendants(ns + "BIC").Select(Function(b) b.Value)), "foreign debtor BICs")
     End Sub
 
     Public Sub Generar_for_the_chosen_company_with_no_foreign_receipts_writes_one_file()
@@ -45,11 +49,14 @@ Public Class Form1Tests
         WithForm1(
             Sub(form)
                 form.comboEmpresas.SelectedIndex = 1
-                Same("Fichero Creado", String.Join("|", Generar(form, "natacion", folder, Date.Today)), "messages")
+                Same("EL IBAN NO PUEDE ESTAR VACIO|Fichero Creado", String.Join("|", Generar(form, "natacion", folder, Date.Today)), "messages")
             End Sub)
         Dim domestic = XDocument.Load(Path.Combine(folder, "natacion.xml"))
         Same("PRE0102" & Date.Today.ToString("yyyyMMdd"), Value(domestic, "MsgId"), "MsgId")
-        Same("20.00", Value(domestic, "CtrlSum"), "CtrlSum")
+        Same("55.00", Value(domestic, "CtrlSum"), "CtrlSum")
+        Same("NOTPROVIDED", Value(domestic, "CdtrAgt"), "creditor BIC of a bank missing from BANCOS")
+        Same("ES8000491500051234567892|ES 00490001510000000001",
+             String.Join("|", domestic.Descendants(ns + "DbtrAcct").Select(Function(a) a.Value)), "debtor IBANs, the second with no check digits")
         Same("natacion.xml", String.Join("|", Directory.GetFiles(folder).Select(AddressOf Path.GetFileName)), "files")
     End Sub
 
@@ -63,13 +70,14 @@ Public Class Form1Tests
         Same(0, Directory.GetFiles(folder).Length, "files written")
     End Sub
 
-    Public Sub A_bank_error_stops_Generar_and_a_later_Generar_still_writes()
+    Public Sub A_bank_error_or_a_failed_receipt_stops_Generar_and_a_later_Generar_still_writes()
         Dim folder = NewFolder()
         WithForm1(
             Sub(form)
                 Same("LA PERSONA CON CÓDIGO 46 TIENE UN ERROR EN SU CUENTA", String.Join("|", Generar(form, "error", folder, Date.Today.AddDays(7))), "bank error")
                 Same("", form.nombre_fichero.Text, "file name after the error")
                 Same(0, Directory.GetFiles(folder).Length, "files written")
+                Same("ERROR", String.Join("|", Generar(form, "incompleto", folder, Date.Today.AddDays(14))), "a receipt with no amount")
                 Same("Fichero Creado", String.Join("|", Generar(form, "remesa", folder, Date.Today)), "after the error")
             End Sub)
         Check(File.Exists(Path.Combine(folder, "remesa.xml")), "remesa.xml")
