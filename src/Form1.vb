@@ -238,7 +238,7 @@ Public Class Form1
             If Not leer_temp.HasRows OrElse IsDBNull(leer_temp("SWIFT")) Then
                 swift = "NOTPROVIDED"
             Else
-                swift = String.Format("{0:0000}", codigo_banco)
+                swift = codigo_banco
 
 
             End If
