@@ -103,7 +103,7 @@ error1:
 
 
     'Llamada al evento al pulsar ENTER
-    Private Sub userTextBox_TextChanged(sender As Object, e As System.Windows.Forms.KeyPressEventArgs) Handles userTextBox.KeyPress
+    Private Sub userTextBox_KeyPress(sender As Object, e As System.Windows.Forms.KeyPressEventArgs) Handles userTextBox.KeyPress
         Form_KeyPress(e.KeyChar)
     End Sub
 
@@ -116,7 +116,7 @@ error1:
 
 
     'Llamada al evento al pulsar ENTER
-    Private Sub passTextBox_TextChanged(sender As Object, e As System.Windows.Forms.KeyPressEventArgs) Handles passTextBox.KeyPress
+    Private Sub passTextBox_KeyPress(sender As Object, e As System.Windows.Forms.KeyPressEventArgs) Handles passTextBox.KeyPress
         Form_KeyPress(e.KeyChar)
     End Sub
 
