@@ -28,7 +28,7 @@ Partial Class LogIn
         Me.userTextBox = New System.Windows.Forms.TextBox()
         Me.passTextBox = New System.Windows.Forms.TextBox()
         Me.acptButton = New System.Windows.Forms.Button()
-        Me.textLabel2 = New System.Windows.Forms.Label()
+        Me.statusLabel = New System.Windows.Forms.Label()
         Me.SuspendLayout()
         '
         'userLabel
@@ -87,16 +87,16 @@ Partial Class LogIn
         Me.acptButton.Text = "Aceptar"
         Me.acptButton.UseVisualStyleBackColor = True
         '
-        'textLabel2
+        'statusLabel
         '
-        Me.textLabel2.AutoSize = True
-        Me.textLabel2.BackColor = System.Drawing.Color.Transparent
-        Me.textLabel2.Font = New System.Drawing.Font("Microsoft Sans Serif", 15.75!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
-        Me.textLabel2.ForeColor = System.Drawing.Color.Maroon
-        Me.textLabel2.Location = New System.Drawing.Point(68, 183)
-        Me.textLabel2.Name = "textLabel2"
-        Me.textLabel2.Size = New System.Drawing.Size(0, 25)
-        Me.textLabel2.TabIndex = 5
+        Me.statusLabel.AutoSize = True
+        Me.statusLabel.BackColor = System.Drawing.Color.Transparent
+        Me.statusLabel.Font = New System.Drawing.Font("Microsoft Sans Serif", 15.75!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.statusLabel.ForeColor = System.Drawing.Color.Maroon
+        Me.statusLabel.Location = New System.Drawing.Point(68, 183)
+        Me.statusLabel.Name = "statusLabel"
+        Me.statusLabel.Size = New System.Drawing.Size(0, 25)
+        Me.statusLabel.TabIndex = 5
         '
         'LogIn
         '
@@ -104,7 +104,7 @@ Partial Class LogIn
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.BackgroundImage = Global.SEPA.My.Resources.Resources.puzzle_llave_peq_1
         Me.ClientSize = New System.Drawing.Size(544, 229)
-        Me.Controls.Add(Me.textLabel2)
+        Me.Controls.Add(Me.statusLabel)
         Me.Controls.Add(Me.acptButton)
         Me.Controls.Add(Me.userLabel)
         Me.Controls.Add(Me.passTextBox)
@@ -123,6 +123,6 @@ Partial Class LogIn
     Friend WithEvents userTextBox As System.Windows.Forms.TextBox
     Friend WithEvents passTextBox As System.Windows.Forms.TextBox
     Friend WithEvents acptButton As System.Windows.Forms.Button
-    Friend WithEvents textLabel2 As System.Windows.Forms.Label
+    Friend WithEvents statusLabel As System.Windows.Forms.Label
 
 End Class

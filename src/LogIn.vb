@@ -16,12 +16,12 @@ Public Class LogIn
     Private Sub acceptButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles acptButton.Click
         userTextBox.Enabled = False
         passTextBox.Enabled = False
-        textLabel2.Text = vbNullString
+        statusLabel.Text = vbNullString
 
         If userTextBox.Text = vbNullString Then
-            textLabel2.Text = "Nombre y contraseña necesarios"
+            statusLabel.Text = "Nombre y contraseña necesarios"
         Else
-            textLabel2.Text = "Cargando"
+            statusLabel.Text = "Cargando"
 
             Dim dtUsuario As DataTable
             dtUsuario = consultarUsuario(userTextBox.Text, passTextBox.Text)
@@ -32,7 +32,7 @@ Public Class LogIn
                 f.ShowDialog()
                 Close()
             Else
-                textLabel2.Text = "Nombre o contraseña incorrecto"
+                statusLabel.Text = "Nombre o contraseña incorrecto"
             End If
         End If
         userTextBox.Enabled = True

@@ -12,7 +12,7 @@ Public Class LogInTests
 
     Public Sub Empty_name_asks_for_name_and_password()
         Dim login = LogInAs("", "sepa")
-        Same("Nombre y contraseña necesarios", login.textLabel2.Text, "message")
+        Same("Nombre y contraseña necesarios", login.statusLabel.Text, "message")
         Check(login.Visible, "LogIn still shown")
         login.Close()
     End Sub
@@ -20,7 +20,7 @@ Public Class LogInTests
     Public Sub Wrong_password_or_a_user_without_access_is_refused()
         For Each user In {({"admin", "otra"}), ({"consulta", "sepa"})}
             Dim login = LogInAs(user(0), user(1))
-            Same("Nombre o contraseña incorrecto", login.textLabel2.Text, "message for " & user(0))
+            Same("Nombre o contraseña incorrecto", login.statusLabel.Text, "message for " & user(0))
             Check(login.Visible, "LogIn still shown")
             login.Close()
         Next
