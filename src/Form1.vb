@@ -80,7 +80,6 @@ Public Class Form1
         folderDialog.ShowNewFolderButton = True
         If folderDialog.ShowDialog = Windows.Forms.DialogResult.OK Then
             ruta.Text = folderDialog.SelectedPath
-            Dim root As Environment.SpecialFolder = folderDialog.RootFolder
         End If
     End Sub
 
@@ -275,7 +274,7 @@ Public Class Form1
         comando.Parameters.Add(New OracleParameter("codinstalacion", gnINSTALACION))
         ' Binding the date as ddMMyyyy text against TO_CHAR(FECHA,'DDMMYYYY') matches on the day
         ' alone, whatever time FECHA holds.
-        comando.Parameters.Add(New OracleParameter("fecha", fechasolo_normal.ToString))
+        comando.Parameters.Add(New OracleParameter("fecha", fechasolo_normal))
         Dim leer_temp As OracleDataReader
         leer_temp = comando.ExecuteReader
 
@@ -308,7 +307,7 @@ Public Class Form1
         comando.BindByName = True
         comando.Parameters.Add(New OracleParameter("codempresa", identificacion))
         comando.Parameters.Add(New OracleParameter("codinstalacion", gnINSTALACION))
-        comando.Parameters.Add(New OracleParameter("fecha", fechasolo_normal.ToString))
+        comando.Parameters.Add(New OracleParameter("fecha", fechasolo_normal))
         Dim leer_temp As OracleDataReader
         leer_temp = comando.ExecuteReader
 
@@ -359,7 +358,7 @@ Public Class Form1
         comando.BindByName = True
         comando.Parameters.Add(New OracleParameter("codempresa", identificacion))
         comando.Parameters.Add(New OracleParameter("codinstalacion", gnINSTALACION))
-        comando.Parameters.Add(New OracleParameter("fecha", fechasolo_normal.ToString))
+        comando.Parameters.Add(New OracleParameter("fecha", fechasolo_normal))
         Dim leer_temp As OracleDataReader
         leer_temp = comando.ExecuteReader
 
@@ -507,7 +506,7 @@ Public Class Form1
         comando.BindByName = True
         comando.Parameters.Add(New OracleParameter("codempresa", identificacion))
         comando.Parameters.Add(New OracleParameter("codinstalacion", gnINSTALACION))
-        comando.Parameters.Add(New OracleParameter("fecha", fechasolo_normal.ToString))
+        comando.Parameters.Add(New OracleParameter("fecha", fechasolo_normal))
         Dim leer_temp As OracleDataReader
         leer_temp = comando.ExecuteReader
 
@@ -631,15 +630,12 @@ Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Returns the full month name in the current culture, since four or more M give the full name.
+    ''' Returns the full month name in the current culture ("MMMM").
     ''' monthNum must be 1 to 12. Callers pass the "MM" string, which converts implicitly, so "03"
     ''' becomes 3.
     ''' </summary>
     Private Function GetMonthName(ByVal monthNum As Integer) As String
-        Dim _longDate As DateTime
-
-        _longDate = New DateTime(1, monthNum, 1)
-        Return (_longDate.ToString("MMMMMMMMMM"))
+        Return New DateTime(1, monthNum, 1).ToString("MMMM")
 
     End Function
 
@@ -1052,7 +1048,6 @@ Public Class Form1
         sqlConsulta1 = "SELECT CODINSTALACION FROM USUARIOSINSTALACIONES WHERE CODUSUARIO=" & LogIn.gnCODUSUARIO
         sqlConsulta2 = "SELECT CODINSTALACION, NOMBRE FROM INSTALACIONES WHERE CODINSTALACION IN (" & sqlConsulta1 & ")"
 
-        tablaCentros = New DataTable
         tablaCentros = LogIn.ConsultaSQL(sqlConsulta2)
 
         centroComboBox.DataSource = tablaCentros
@@ -1068,7 +1063,6 @@ Public Class Form1
         sqlConsulta1 = "SELECT CODINSTALACION FROM USUARIOSINSTALACIONES WHERE CODUSUARIO=" & LogIn.gnCODUSUARIO
         sqlConsulta2 = "SELECT CODEMPRESA, NOMBRE FROM EMPRESAS WHERE CODINSTALACION IN (" & sqlConsulta1 & ") AND CODINSTALACION=" & gnINSTALACION
 
-        tablaEmpresas = New DataTable
         tablaEmpresas = LogIn.ConsultaSQL(sqlConsulta2)
 
 
